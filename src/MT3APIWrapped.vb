@@ -1051,7 +1051,7 @@ Public Class MT3APIWrapped
             ' memory the native element points to, such as the string behind NewsTopic.Body.
             Marshal.DestroyStructure(p, ObjectType)
             'this is an advancer so that the pointer points to the next member of the array in memory
-            p = New IntPtr(p.ToInt32 + Marshal.SizeOf(TmpResult(index)))
+            p = New IntPtr(p.ToInt64 + Marshal.SizeOf(TmpResult(index)))
         Next
         ' The whole block is released with FreeCoTaskMem, so the native side must allocate it with
         ' the COM task allocator.
