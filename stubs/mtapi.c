@@ -79,7 +79,7 @@ static const struct { const char *name, *description; int digits; double point, 
 typedef struct { int login, leverage, changes; char password[64], phone[16], name[64], *mail; double balance; } Account;
 typedef struct {
     int used, connected, login, refreshed, pumping, stop, news_seen, news_posted, trades_seen, mail_waiting;
-    void *wnd; unsigned msg; pthread_t clock;
+    void *wnd, *domain; unsigned msg; pthread_t clock;
     int watched[NSEC]; double last[NSEC];
     TickInfo *ticks; int nticks;
 } Session;
@@ -94,7 +94,7 @@ static long news_offset;
 static char workdir[4096];
 
 /* Mono's embedding API, exported by the mono executable that loads this library. */
-extern void *mono_get_root_domain(void), *mono_thread_attach(void *), *mono_thread_current(void),
+extern void *mono_domain_get(void), *mono_thread_attach(void *), *mono_thread_current(void),
     *mono_image_loaded(const char *), *mono_class_from_name(void *, const char *, const char *),
     *mono_class_get_method_from_name(void *, const char *, int), *mono_runtime_invoke(void *, void *, void **, void **);
 extern void mono_thread_detach(void *);
@@ -324,7 +324,7 @@ static int clock_round(Session *s, int *kinds)
 static void *clock_main(void *arg)
 {
     Session *s = arg;
-    mono_thread_attach(mono_get_root_domain());
+    mono_thread_attach(s->domain);
     for (int tick = 1, stop = 0; !stop; tick++) {
         int kinds[5], n = 0;
         usleep(100000);
@@ -649,6 +649,7 @@ static int set_pumping(Session *s, void *wnd, unsigned msg)
     s->wnd = wnd;
     s->msg = msg;
     if (!s->pumping) {
+        s->domain = mono_domain_get(); /* the caller's application domain, where its window lives */
         s->pumping = 1;
         s->stop = 0;
         pthread_create(&s->clock, NULL, clock_main, s);
