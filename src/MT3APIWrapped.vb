@@ -687,8 +687,8 @@ Public Class MT3APIWrapped
             _PumpingThread = New Threading.Thread(AddressOf PumpingMessageLoop)
             _PumpingThread.Name = "MT3 Pumping Message Loop"
             _PumpingThread.Start()
-            ' Gives the new thread time to create _frmMsg, whose Handle is read below.
-            Threading.Thread.Sleep(300)
+            ' Waits until the new thread has created _frmMsg and its window, whose Handle is read below.
+            Do : Threading.Thread.Sleep(300) : Loop Until _frmMsg IsNot Nothing AndAlso _frmMsg.IsHandleCreated
         End If
         handle = _frmMsg.Handle
         ' Registering by name returns the same message id every time for that string, so repeated
