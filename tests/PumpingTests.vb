@@ -95,13 +95,19 @@ Public Class PumpingTests
         api.Dispose()
     End Sub
 
-    <Fact>
-    Public Sub DisconnectEndsPumpingOnceAndDisposeEndsItsThread()
-        Dim api As MT3APIWrapped = Connected()
+    ''' <summary>Sets pumping mode with EURUSD watched and waits for its first tick.</summary>
+    Private Shared Function PumpingEURUSD(ByVal api As MT3APIWrapped) As Concurrent.BlockingCollection(Of UpdateEnum)
         Dim received = Watch(api)
         api.AddSymbol("EURUSD")
         api.SetPumpingMode()
         Assert.True(WaitFor(received, UpdateEnum.UPDATE_BIDASK))
+        Return received
+    End Function
+
+    <Fact>
+    Public Sub DisconnectEndsPumpingOnceAndDisposeEndsItsThread()
+        Dim api As MT3APIWrapped = Connected()
+        Dim received = PumpingEURUSD(api)
         api.Disconnect()
         Assert.True(WaitFor(received, UpdateEnum.END_PUMPING))
         Threading.Thread.Sleep(2000)
@@ -115,10 +121,7 @@ Public Class PumpingTests
     <Fact>
     Public Sub DisablePumpingModeStopsTheMessages()
         Dim api As MT3APIWrapped = Connected()
-        Dim received = Watch(api)
-        api.AddSymbol("EURUSD")
-        api.SetPumpingMode()
-        Assert.True(WaitFor(received, UpdateEnum.UPDATE_BIDASK))
+        Dim received = PumpingEURUSD(api)
         api.DisablePumpingMode()
         Assert.False(api.IsPumping)
         Threading.Thread.Sleep(500)

@@ -9,6 +9,15 @@ Public Class TradingTests
         Return o
     End Function
 
+    ''' <summary>Each call in a new session on the account, so that none waits out the throttle.</summary>
+    Private Shared Sub EachThrows(ByVal info As DemoAccountInfo, ByVal expected As Type(), ByVal calls As Func(Of MT3APIWrapped, RetEnum)())
+        For i As Integer = 0 To calls.Length - 1
+            Dim api As MT3APIWrapped = LoggedIn(info)
+            Assert.IsType(expected(i), Record.Exception(Function() calls(i)(api)))
+            api.Dispose()
+        Next
+    End Sub
+
     <Fact>
     Public Sub PositionsAndOrdersRunFromOpenToHistory()
         Dim info As DemoAccountInfo
@@ -89,11 +98,7 @@ Public Class TradingTests
         Dim expected As Type() = {GetType(InvalidDataException), GetType(InvalidDataException),
             GetType(InvalidVolumeException), GetType(PriceChangedException), GetType(BadPricesException),
             GetType(BadPricesException), GetType(BadStopsException), GetType(BadStopsException), GetType(NoMoneyException)}
-        For i As Integer = 0 To orders.Length - 1
-            api = LoggedIn(info)
-            Assert.IsType(expected(i), Record.Exception(Function() api.SendOrder(orders(i))))
-            api.Dispose()
-        Next
+        EachThrows(info, expected, Array.ConvertAll(orders, Function(o) New Func(Of MT3APIWrapped, RetEnum)(Function(a) a.SendOrder(o))))
         api = LoggedIn(info)
         Assert.Empty(api.GetOpenTrades(Nothing))
         api.Dispose()
@@ -120,11 +125,7 @@ Public Class TradingTests
         Dim expected As Type() = {GetType(InvalidDataException), GetType(InvalidDataException),
             GetType(BadStopsException), GetType(BadStopsException), GetType(InvalidVolumeException),
             GetType(PriceChangedException), GetType(InvalidDataException), GetType(InvalidDataException)}
-        For i As Integer = 0 To calls.Length - 1
-            api = LoggedIn(info)
-            Assert.IsType(expected(i), Record.Exception(Function() calls(i)(api)))
-            api.Dispose()
-        Next
+        EachThrows(info, expected, calls)
         api = LoggedIn(info)
         Dim user As BriefUserInfo
         Assert.Equal(2, api.GetOpenTrades(user).Length)
