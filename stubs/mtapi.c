@@ -156,6 +156,8 @@ static double profit(const TradeRecord *r, double close, int volume)
     return round(p * 100) / 100;
 }
 
+static double margin(int i, int volume, double price, int leverage) { return volume / 100.0 * SEC[i].contract * price / leverage; }
+
 static int stops_ok(int cmd, double price, double sl, double tp)
 {
     return buyish(cmd) ? (!sl || sl < price) && (!tp || tp > price) : (!sl || sl > price) && (!tp || tp < price);
@@ -190,7 +192,7 @@ static void summary(const Account *a, BriefUserInfo *b)
         TradeRecord *r = &records[i];
         if (r->Login == a->login && !r->Close_Time && r->Cmd <= OP_SELL) {
             b->Profit += profit(r, close_price(r), r->Volume);
-            b->Margin += r->Volume / 100.0 * SEC[symbol(r->Symbol)].contract * r->Open_Price / a->leverage;
+            b->Margin += margin(symbol(r->Symbol), r->Volume, r->Open_Price, a->leverage);
         }
     }
     b->Equity = b->Balance + b->Profit;
@@ -491,7 +493,7 @@ static int send_order(Session *s, SendOrderInfo *o)
     if (!stops_ok(o->Cmd, o->Price, o->SL, o->TP))
         return RET_BAD_STOPS;
     summary(a, &b);
-    if (o->Cmd <= OP_SELL && o->Volume / 100.0 * SEC[i].contract * o->Price / a->leverage > b.FreeMargin)
+    if (o->Cmd <= OP_SELL && margin(i, o->Volume, o->Price, a->leverage) > b.FreeMargin)
         return RET_NO_MONEY;
     memset(&r, 0, sizeof r);
     r.Order = o->Order = next_ticket++;
