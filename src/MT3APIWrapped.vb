@@ -800,14 +800,17 @@ Public Class MT3APIWrapped
 
     ''' <summary>
     ''' Pumping is stopped and the connection closed first because both steps still use hSocket.
-    ''' MtDelete comes last; after it the instance must not be used.
+    ''' MtDelete comes last, even when one of them throws; after it the instance must not be used.
     ''' </summary>
     Public Sub Dispose()
-        If var_IsPumping Then DisablePumpingMode()
-        If var_IsConnected Then Disconnect()
-        SyncLock Me
-            MtDelete(hSocket)
-        End SyncLock
+        Try
+            If var_IsPumping Then DisablePumpingMode()
+            If var_IsConnected Then Disconnect()
+        Finally
+            SyncLock Me
+                MtDelete(hSocket)
+            End SyncLock
+        End Try
     End Sub
 
     Public ReadOnly Property IsConnected() As Boolean
