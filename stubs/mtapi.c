@@ -97,7 +97,8 @@ static char workdir[4096];
 extern void *mono_domain_get(void), *mono_thread_attach(void *), *mono_thread_current(void),
     *mono_image_loaded(const char *), *mono_class_from_name(void *, const char *, const char *),
     *mono_class_get_method_from_name(void *, const char *, int), *mono_runtime_invoke(void *, void *, void **, void **);
-extern void mono_thread_detach(void *);
+extern void mono_thread_detach(void *), *mono_threads_enter_gc_safe_region_unbalanced(void **),
+    mono_threads_exit_gc_safe_region_unbalanced(void *, void **);
 
 /* ---- market ---- */
 
@@ -322,11 +323,14 @@ static int clock_round(Session *s, int *kinds)
     return n;
 }
 
-/* The session's clock: a round about once a second; END_PUMPING once when told to stop. */
+/* The session's clock: a round about once a second; END_PUMPING once when told to stop.
+   Outside its posts it stays in a GC-safe region, so Mono's collector need not stop it. */
 static void *clock_main(void *arg)
 {
     Session *s = arg;
+    void *stack, *cookie;
     mono_thread_attach(s->domain);
+    cookie = mono_threads_enter_gc_safe_region_unbalanced(&stack);
     for (int tick = 1, stop = 0; !stop; tick++) {
         int kinds[5], n = 0;
         usleep(100000);
@@ -338,9 +342,14 @@ static void *clock_main(void *arg)
         void *wnd = s->wnd;
         unsigned msg = s->msg;
         pthread_mutex_unlock(&mx);
+        if (!n)
+            continue;
+        mono_threads_exit_gc_safe_region_unbalanced(cookie, &stack);
         for (int k = 0; k < n; k++)
             post(wnd, msg, kinds[k]);
+        cookie = mono_threads_enter_gc_safe_region_unbalanced(&stack);
     }
+    mono_threads_exit_gc_safe_region_unbalanced(cookie, &stack);
     mono_thread_detach(mono_thread_current());
     return NULL;
 }
