@@ -1,5 +1,3 @@
-Imports Microsoft.Win32
-
 Public Module [Global]
 
 #Region "Conversions"

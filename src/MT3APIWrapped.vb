@@ -1,5 +1,4 @@
 Imports System.Runtime.InteropServices
-Imports System.Reflection
 Public Class MT3APIWrapped
 
     'Dynamic library interaction
@@ -40,7 +39,7 @@ Public Class MT3APIWrapped
     Private Shared Function MtGetTradeRecords(ByVal handle As Integer, ByRef bui As BriefUserInfo, ByRef items As Integer) As IntPtr
     End Function
     <DllImport("mtapi.dll", EntryPoint:="MtGetTradeHistory", CallingConvention:=CallingConvention.Cdecl)> _
-    Private Shared Function MtGetTradeHistory(ByVal handle As Integer, ByVal fromx As Integer, ByVal [TO] As Integer, ByRef items As Integer) As IntPtr
+    Private Shared Function MtGetTradeHistory(ByVal handle As Integer, ByVal fromtime As Integer, ByVal totime As Integer, ByRef items As Integer) As IntPtr
     End Function
     <DllImport("mtapi.dll", EntryPoint:="MtGetNewsBody", CallingConvention:=CallingConvention.Cdecl)> _
     Private Shared Function MtGetNewsBody(ByVal handle As Integer, ByVal key As Integer) As String
@@ -1029,7 +1028,7 @@ Public Class MT3APIWrapped
             ' WParam carries an UpdateEnum value. The event is raised from the hidden window's
             ' message processing on the pumping thread, so handlers that touch a UI must marshal
             ' to their own thread.
-            RaiseEvent OnPumpingMessage(CType(CType(m.WParam, IntPtr).ToInt32, UpdateEnum))
+            RaiseEvent OnPumpingMessage(CType(m.WParam.ToInt32, UpdateEnum))
 
         End If
     End Sub
